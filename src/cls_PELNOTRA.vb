@@ -7,7 +7,7 @@ Imports System.Reflection
 Public Class cls_PELNOTRA
 
 #Region "構造体"
-    Private Structure STRUCT_LOCA
+    Private Structure STRUCT_LOCAL
         Dim strSystemDirectory
         Dim strFilePath As String                   'xmlの保存先
         Dim strConnectionString As String           '接続文字列
@@ -23,7 +23,7 @@ Public Class cls_PELNOTRA
 
     End Structure
 
-    Private m_Local As STRUCT_LOCA
+    Private m_Local As STRUCT_LOCAL
     Private m_clsICF As New cls_PelnotraCommonFunction
     Private m_clsLog As New cls_Log
 #End Region
